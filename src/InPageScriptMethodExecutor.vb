@@ -334,6 +334,7 @@ Public Class InPageScriptMethodExecutor
     Private Shared Function HandleException(ByVal ex As Exception) As Object
         ' success is always False and code always an empty string. Only ex.Message goes to
         ' masking; the stack trace and inner exceptions are not included.
+        LogException(ex)
         Return New With {.success = False, .message = Utility.GetMaskedErrorMessage(ex.Message), .code = ""}
     End Function
 
