@@ -88,7 +88,7 @@ Namespace RendaVik.MachPanel.Utility
         ''' IP addresses and file paths in an error message become stars before it reaches a browser.
         ''' </summary>
         Public Shared Function GetMaskedErrorMessage(ByVal message As String) As String
-            Return Regex.Replace(message, "\b\d{1,3}(\.\d{1,3}){3}\b|([A-Za-z]:\\|/)[\w\-. \\/]+\.\w+", Function(m) New String("*"c, m.Length))
+            Return Regex.Replace(message, "\b\d{1,3}(\.\d{1,3}){3}\b|([A-Za-z]:\\|/)[\w\-.\\/]+\.\w+", Function(m) New String("*"c, m.Length))
         End Function
 
         Public Shared Function IsExtendedLoggingEnabled() As Boolean
