@@ -28,6 +28,7 @@ Public Class SignIn
         Dim customerId As String = account("CustomerId").ToString
         Dim owner As DataRow = Clients.GetCompanyOwner(companyId)
         Dim type As LoginType = If(employeeId = "-1", LoginType.Customer, If(companyId = "1", LoginType.Employee, LoginType.Reseller))
+        If CBool(account("IsContact")) Then type = If(employeeId = "-1", LoginType.CustomerContact, LoginType.ResellerContact)
         Session("CompanyId") = companyId
         Session("EmployeeId") = employeeId
         Session("CustomerId") = customerId
@@ -45,7 +46,7 @@ Public Class SignIn
         FormsAuthentication.SetAuthCookie(account("UserName"), False)
         If Request.QueryString("ReturnUrl") IsNot Nothing Then
             Response.Redirect(FormsAuthentication.GetRedirectUrl(account("UserName"), False), False)
-        ElseIf type = LoginType.Customer Then
+        ElseIf employeeId = "-1" Then
             Response.Redirect("~/Customer.aspx?CID=" & customerId, False)
         Else
             Response.Redirect(FormsAuthentication.DefaultUrl, False)

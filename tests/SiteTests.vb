@@ -143,4 +143,33 @@ Public Class SiteTests
         Assert.Equal("/Login.aspx", browser.Url)
         Assert.Equal(1, Sql("SELECT LoginKey FROM SessionHistory WHERE EndTime IS NOT NULL AND LoginKey = @Key", "@Key", loginKey).Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub LicensePageShowsTheExpiryBehindSignInAndTheAccessCheck()
+        Dim browser As New Browser
+        browser.Open("PCC/System/Licenses.aspx?E=1")
+        Assert.Equal("/Login.aspx", browser.Url)
+        browser.SignIn("admin", "Admin#2026")
+        browser.Open("PCC/System/Licenses.aspx?E=1")
+        Assert.Equal("/PCC/System/Licenses.aspx", browser.Url)
+        Assert.Matches("id=""\w*Div_Message"">The licence of this panel has expired.<", browser.Html)
+        Dim customer As New Browser
+        customer.SignIn("customer", "Customer#2026")
+        customer.Open("PCC/System/Licenses.aspx?E=1")
+        Assert.Equal("/auth/stop.aspx", customer.Url)
+    End Sub
+
+    <Fact>
+    Public Sub ContactReachesItsCustomerPageWithoutTheAccessCheck()
+        Dim contact As New Browser
+        contact.SignIn("contact", "Contact#2026")
+        Assert.Equal("/Customer.aspx", contact.Url)
+        Assert.Contains("lblCustomer"">1<", contact.Html)
+        contact.Open("Staff.aspx?p=/billing/")
+        Assert.Equal("/Staff.aspx", contact.Url)
+        Dim customer As New Browser
+        customer.SignIn("customer", "Customer#2026")
+        customer.Open("Staff.aspx?p=/billing/")
+        Assert.Equal("/auth/stop.aspx", customer.Url)
+    End Sub
 End Class

@@ -69,7 +69,7 @@ End Class
 ''' </summary>
 Friend Module Database
     Public Function Sql(ByVal statement As String, ByVal ParamArray parameters As Object()) As DataTable
-        Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("MachPanel").ConnectionString)
+        Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("Panel").ConnectionString)
             connection.Open()
             Dim command As New SqlCommand(statement, connection)
             For i As Integer = 0 To parameters.Length - 1 Step 2

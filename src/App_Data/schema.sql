@@ -6,7 +6,7 @@ CREATE TABLE Roles (RoleId INT PRIMARY KEY, CompanyId INT NOT NULL, Name NVARCHA
 CREATE TABLE RoleFunctions (RoleId INT NOT NULL, FunctionId INT NOT NULL);
 CREATE TABLE Employees (EmployeeId INT PRIMARY KEY, CompanyId INT NOT NULL, RoleId INT NOT NULL, Name NVARCHAR(100));
 CREATE TABLE Customers (CustomerId INT PRIMARY KEY, CompanyId INT NOT NULL, OwnerId INT NOT NULL DEFAULT 0, Name NVARCHAR(100), PleskInfo NVARCHAR(1000), PassportLogin NVARCHAR(200));
-CREATE TABLE Logins (UserName NVARCHAR(100) PRIMARY KEY, Password NVARCHAR(200), CompanyId INT NOT NULL, EmployeeId INT NOT NULL DEFAULT -1, CustomerId INT NOT NULL DEFAULT 0, Locale NVARCHAR(50) NOT NULL, SingleSignOn BIT NOT NULL DEFAULT 0);
+CREATE TABLE Logins (UserName NVARCHAR(100) PRIMARY KEY, Password NVARCHAR(200), CompanyId INT NOT NULL, EmployeeId INT NOT NULL DEFAULT -1, CustomerId INT NOT NULL DEFAULT 0, Locale NVARCHAR(50) NOT NULL, SingleSignOn BIT NOT NULL DEFAULT 0, IsContact BIT NOT NULL DEFAULT 0);
 CREATE TABLE SessionHistory (LoginKey NVARCHAR(50) PRIMARY KEY, EmployeeId INT, SessionId NVARCHAR(100), StartTime DATETIME, LastInteraction DATETIME, LastPage NVARCHAR(2000), EndTime DATETIME, IsKilled BIT NOT NULL DEFAULT 0);
 CREATE TABLE ServerRoles (ServerId INT PRIMARY KEY, ServerName NVARCHAR(100), Role NVARCHAR(50));
 CREATE TABLE TempData (DataType INT NOT NULL, DataKey NVARCHAR(100) NOT NULL, Data NVARCHAR(4000), CreatedOn DATETIME, PRIMARY KEY (DataType, DataKey));
@@ -33,11 +33,12 @@ INSERT INTO Customers VALUES
     (1, 1, 0, 'First customer', 'custplesk|101|OlUSTtVvmNip7FeSWe0fWelh9iTi9WtoH2Rm/66VeyE=|127.0.0.1', 'custplesk'),
     (2, 1, 2, 'Reseller customer', 'resplesk|102|30LO4AIovXnny4AEoafKPm0lcBPb3lOtBlSUhp02xk0=|127.0.0.1', 'resplesk');
 
--- Sign-in accounts; "sso" is checked by Keycloak instead of a local password.
+-- Sign-in accounts; "sso" is checked by Keycloak instead of a local password, "contact" is a contact of customer 1.
 INSERT INTO Logins VALUES
-    ('admin', 'zw9Y03zUXOvymLr66AYKyWC/folOgKy/LpwQ6YkGWLI=', 1, 1, 0, 'en|en-US|en-US', 0),
-    ('viewer', '5nUfS1XjOh19Rpe/KFdCy7sxYIJW78CN8DgcgPFm5DM=', 1, 2, 0, 'en|en-US|en-US', 0),
-    ('reseller', 'a5OxU3XODG2mxSacureML7FG1EA2mCXAN5A7OCoiiNg=', 2, 3, 0, 'en|en-GB|en-GB', 0),
-    ('farsi', 'KfWgwKZoIOSSVIwTqi3xz641OfYlm3Dp33me5se+kow=', 1, 4, 0, 'fa|fa-IR|fa-IR', 0),
-    ('sso', NULL, 1, 5, 0, 'en|en-US|en-US', 1),
-    ('customer', 'tSBuhulovHEqwBNj9llCPGEgakvqMh+hr2B6bdKbc3Y=', 1, -1, 1, 'en|de-DE|en-US', 0);
+    ('admin', 'zw9Y03zUXOvymLr66AYKyWC/folOgKy/LpwQ6YkGWLI=', 1, 1, 0, 'en|en-US|en-US', 0, 0),
+    ('viewer', '5nUfS1XjOh19Rpe/KFdCy7sxYIJW78CN8DgcgPFm5DM=', 1, 2, 0, 'en|en-US|en-US', 0, 0),
+    ('reseller', 'a5OxU3XODG2mxSacureML7FG1EA2mCXAN5A7OCoiiNg=', 2, 3, 0, 'en|en-GB|en-GB', 0, 0),
+    ('farsi', 'KfWgwKZoIOSSVIwTqi3xz641OfYlm3Dp33me5se+kow=', 1, 4, 0, 'fa|fa-IR|fa-IR', 0, 0),
+    ('sso', NULL, 1, 5, 0, 'en|en-US|en-US', 1, 0),
+    ('customer', 'tSBuhulovHEqwBNj9llCPGEgakvqMh+hr2B6bdKbc3Y=', 1, -1, 1, 'en|de-DE|en-US', 0, 0),
+    ('contact', 'ixhqrlq5OAxfg0iyyI8M9LSZzbu/Dtebhg+cxBwQjq8=', 1, -1, 1, 'en|en-US|en-US', 0, 1);

@@ -3,12 +3,12 @@ Imports System.Data.SqlClient
 
 Namespace RendaVik.MachPanel.DBCore
     ''' <summary>
-    ''' Runs parameterised statements against the "MachPanel" connection string; parameters come as
+    ''' Runs parameterised statements against the "Panel" connection string; parameters come as
     ''' name, value pairs.
     ''' </summary>
     Friend Class DB
         Friend Shared Function Connect() As SqlConnection
-            Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("MachPanel").ConnectionString)
+            Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("Panel").ConnectionString)
             connection.Open()
             Return connection
         End Function

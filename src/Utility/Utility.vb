@@ -66,7 +66,7 @@ Namespace RendaVik.MachPanel.Utility
         End Function
 
         Public Shared Function GetRegistryKeyValueFromPanel(ByVal name As String) As String
-            Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\RendaVik\MachPanel")
+            Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Panel")
                 If key Is Nothing Then Return ""
                 Return CStr(key.GetValue(name, ""))
             End Using

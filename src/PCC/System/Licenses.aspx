@@ -1,0 +1,1 @@
+<%@ Page Language="C#" MasterPageFile="~/Template/Master.master" Inherits="LicensesPage" %>
