@@ -28,6 +28,7 @@ Public Class ClientCustomPage : Inherits CustomPage
             If Me.ViewState("PageCompanyId") <> Session("CompanyId") Then
                 System.Web.Security.FormsAuthentication.SignOut()
                 System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
         End If
 

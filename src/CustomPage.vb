@@ -117,7 +117,7 @@ Public Class CustomPage
         MyBase.OnPreLoad(e)
         If HttpContext.Current.Session("CompanyId") Is Nothing Then
             Dim fi As FileInfo = New FileInfo(String.Format("{0}\bin\manage_session.dat", Utility.GetBaseFolderPath().TrimEnd("\"c)))
-            Using fs As FileStream = fi.Open(FileMode.OpenOrCreate, FileAccess.ReadWrite)
+            Using fs As FileStream = fi.Open(FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
                 Using w As StreamWriter = New StreamWriter(fs)
                     w.WriteLine(Utility.GetRandomPassword)
                     w.Flush()
@@ -236,7 +236,10 @@ Public Class CustomPage
 
                         If c("MPVersion") IsNot Nothing Then
                             If c("MPVersion").ToString().ToLower <> Utility.CoreVersion.ToLower Then
+                                CommonEF.UpdateSessionEndTime(Request.Cookies("Login").Value)
+                                FormsAuthentication.SignOut()
                                 FormsAuthentication.RedirectToLoginPage()
+                                Exit Sub
                             End If
                         End If
                         Response.Cookies.Add(c)
@@ -302,6 +305,7 @@ Public Class CustomPage
                         End If
                     End If
                     FormsAuthentication.RedirectToLoginPage()
+                    Exit Sub
                 End If
             End If
         End If
@@ -338,14 +342,18 @@ Public Class CustomPage
         Dim PleskLogin As String = String.Empty
         Dim BaseURL As String = String.Empty
         sdr = RendaVik.MachPanel.DBCore.Clients.GetCustomerByCustomerId(CustomerId)
-        sdr.Read()
-        Dim strPleskInfo As String = sdr("PleskInfo")
+        Dim strPleskInfo As String
         Try
-            PleskLogin = Utility.Decrypt(sdr("PassportLogin"))
-        Catch ex As Exception
-            PleskLogin = sdr("PassportLogin")
+            sdr.Read()
+            strPleskInfo = sdr("PleskInfo")
+            Try
+                PleskLogin = Utility.Decrypt(sdr("PassportLogin"))
+            Catch ex As Exception
+                PleskLogin = sdr("PassportLogin")
+            End Try
+        Finally
+            sdr.Close()
         End Try
-        sdr.Close()
         Dim strIP As String = strPleskInfo.Split("|")(3)
         Dim Plk As New RendaVik.MachPanel.DBCore.Plesk(strIP)
         BaseURL = Plk.PleskBaseURL.TrimEnd("/") + "/login_up.php3?login_name=" + PleskLogin + "&passwd=" + Utility.Decrypt(strPleskInfo.Split("|")(2)) + "&success_redirect_url=/smb/"
@@ -354,11 +362,15 @@ Public Class CustomPage
     Public Shared Sub ResetPleskPassword(ByVal CustomerId As String, ByVal NewPassword As String)
         Dim sdr As SqlClient.SqlDataReader = Nothing
         sdr = RendaVik.MachPanel.DBCore.Clients.GetCustomerByCustomerId(CustomerId)
-        sdr.Read()
-        Dim CompanyId As String = sdr("CompanyId")
-        Dim OwnerId As String = sdr("OwnerId")
-        Dim strPleskInfo As String = sdr("PleskInfo")
-        sdr.Close()
+        Dim CompanyId, OwnerId, strPleskInfo As String
+        Try
+            sdr.Read()
+            CompanyId = sdr("CompanyId")
+            OwnerId = sdr("OwnerId")
+            strPleskInfo = sdr("PleskInfo")
+        Finally
+            sdr.Close()
+        End Try
         Dim PleskLogin As String = strPleskInfo.Split("|")(0)
         Dim PleskExportProfileId As String = strPleskInfo.Split("|")(1)
         Dim strIp As String = strPleskInfo.Split("|")(3)
@@ -411,7 +423,7 @@ Public Class CustomPage
                     accessGranted = aal.Contains("," & CInt(ModuleFunctions_Enum.Customers_Resellers) & ",")
                 ElseIf Me.Request.RawUrl.ToLower.Contains("clientdetail.aspx?rd=1") Then
                     accessGranted = aal.Contains("," & CInt(ModuleFunctions_Enum.Customers_Resellers) & ",")
-                    Dim sdr As SqlClient.SqlDataReader
+                    Dim sdr As SqlClient.SqlDataReader = Nothing
                     Dim BelongsToReseller As Boolean = False
                     Try
                         sdr = RendaVik.MachPanel.DBCore.Clients.GetCustomerByCustomerId(Request.QueryString("CID"))
@@ -422,6 +434,8 @@ Public Class CustomPage
                         sdr.Close()
                     Catch ex As Exception
 
+                    Finally
+                        If sdr IsNot Nothing Then sdr.Close()
                     End Try
                     If BelongsToReseller Then
                         accessGranted = aal.Contains("," & CInt(ModuleFunctions_Enum.SubResellerAsCustomer) & ",")
@@ -429,7 +443,7 @@ Public Class CustomPage
 
                 ElseIf Me.Request.RawUrl.ToLower.Contains("clientdetail.aspx") Then
                     accessGranted = aal.Contains("," & CInt(ModuleFunctions_Enum.Customers_Resellers) & ",")
-                    Dim sdr As SqlClient.SqlDataReader
+                    Dim sdr As SqlClient.SqlDataReader = Nothing
                     Dim BelongsToReseller As Boolean = False
                     Try
                         sdr = RendaVik.MachPanel.DBCore.Clients.GetCustomerByCustomerId(Request.QueryString("CID"))
@@ -440,6 +454,8 @@ Public Class CustomPage
                         sdr.Close()
                     Catch ex As Exception
 
+                    Finally
+                        If sdr IsNot Nothing Then sdr.Close()
                     End Try
                     If BelongsToReseller Then
                         accessGranted = aal.Contains("," & CInt(ModuleFunctions_Enum.SubResellerAsCustomer) & ",")

@@ -33,31 +33,28 @@ Public Class InPageScriptMethodExecutor
             ' A result of Nothing is returned as Nothing, not as an error object.
             Return result
         Catch ex As Exception
-            ' Exceptions from SanitizeArg never reach this Catch, since it catches its own; this
-            ' covers the method call itself.
+            ' Covers the method call and a value that SanitizeArg could not sanitise.
             Return HandleException(ex)
         End Try
     End Function
 
     ' Execute method with two parameters (T1, T2) and return type TOut
-    Public Shared Function Execute(Of T1, T2, TOut)(ByVal method As Func(Of T1, T2, TOut), ByVal arg1 As T1, ByVal arg2 As T2) As TOut
-        ' From two arguments on, the return type is TOut rather than Object.
+    Public Shared Function Execute(Of T1, T2, TOut)(ByVal method As Func(Of T1, T2, TOut), ByVal arg1 As T1, ByVal arg2 As T2) As Object
+        ' Returns Object, like the one-argument form, so that the error object can be returned.
         Try
-            ' Arguments are sanitised one by one in order; each falls back to its original value
-            ' on its own if its sanitising fails.
+            ' Arguments are sanitised one by one in order; a value that fails to sanitise ends the
+            ' call with the error object.
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
             Dim res = method(sanitizedArg1, sanitizedArg2)
             Return res
         Catch ex As Exception
-            ' The anonymous error object is converted to TOut here. If TOut cannot hold it, the
-            ' conversion throws and that exception leaves Execute.
             Return HandleException(ex)
         End Try
     End Function
 
     ' Execute method with three parameters (T1, T2, T3) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, TOut)(ByVal method As Func(Of T1, T2, T3, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, TOut)(ByVal method As Func(Of T1, T2, T3, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3) As Object
         ' Same pattern as the two-argument overload: sanitise every argument, call the method, and
         ' map any exception through HandleException.
         Try
@@ -72,7 +69,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with four parameters (T1, T2, T3, T4) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, TOut)(ByVal method As Func(Of T1, T2, T3, T4, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, TOut)(ByVal method As Func(Of T1, T2, T3, T4, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -86,7 +83,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with five parameters (T1, T2, T3, T4, T5) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -101,7 +98,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with six parameters (T1, T2, T3, T4, T5, T6) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -117,7 +114,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with seven parameters (T1, T2, T3, T4, T5, T6, T7) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -134,7 +131,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with eight parameters (T1, T2, T3, T4, T5, T6, T7, T8) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -152,7 +149,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with nine parameters (T1, T2, T3, T4, T5, T6, T7, T8, T9) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -171,7 +168,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with ten parameters (T1, T2, T3, T4, T5, T6, T7, T8, T9, T10) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -191,7 +188,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with eleven parameters (T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -212,7 +209,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with twelve parameters (T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -234,7 +231,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with thirteen parameters (T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -257,7 +254,7 @@ Public Class InPageScriptMethodExecutor
     End Function
 
     ' Execute method with fourteen parameters (T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14) and return type TOut
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13, ByVal arg14 As T14) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13, ByVal arg14 As T14) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -285,7 +282,7 @@ Public Class InPageScriptMethodExecutor
     ''' the language default. A further arity follows the same shape: one SanitizeArg call per
     ''' argument, each typed to its own parameter so SanitizeArg sees the declared type.
     ''' </summary>
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13, ByVal arg14 As T14, arg15 As T15) As TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13, ByVal arg14 As T14, arg15 As T15) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
@@ -318,7 +315,16 @@ Public Class InPageScriptMethodExecutor
             ' receives an empty array.
             If parameters IsNot Nothing Then
                 For Each param As Object In parameters
-                    args.Add(SanitizeArg(param))
+                    ' SanitizeArg goes by the declared type, so each value is passed under its own.
+                    If TypeOf param Is String Then
+                        args.Add(SanitizeArg(DirectCast(param, String)))
+                    ElseIf TypeOf param Is String() Then
+                        args.Add(SanitizeArg(DirectCast(param, String())))
+                    ElseIf TypeOf param Is IList(Of String) Then
+                        args.Add(SanitizeArg(DirectCast(param, IList(Of String))))
+                    Else
+                        args.Add(SanitizeArg(param))
+                    End If
                 Next
             End If
 
@@ -343,7 +349,7 @@ Public Class InPageScriptMethodExecutor
         ' Branches are chosen from the declared type T, not the runtime type of arg. Types not
         ' listed below come back as passed.
         Dim sanitizedArg = arg ' Start with the original argument
-        ' Any failure below leaves sanitizedArg holding the original argument.
+        ' A failure below is raised to the caller, unless the argument is Nothing.
         Try
 
             ' Handle string type argument (sanitize inputs)
@@ -367,12 +373,12 @@ Public Class InPageScriptMethodExecutor
                 ' Re-assign the sanitized array
                 sanitizedArg = DirectCast(CObj(sanitizedArray.ToArray()), T)
                 ' Handle List(Of String) type argument (sanitize list elements)
-            ElseIf GetType(T).GetInterfaces().Contains(GetType(IList(Of String))) Then
-                ' Taken for any declared type that implements IList(Of String), such as List(Of
-                ' String).
+            ElseIf GetType(IList(Of String)).IsAssignableFrom(GetType(T)) Then
+                ' Taken for IList(Of String) and any declared type that implements it, such as
+                ' List(Of String).
                 Dim strList As IList(Of String) = DirectCast(CObj(arg), IList(Of String))
-                ' The new list is cast back to T. This holds when T is List(Of String); for other
-                ' list types the cast fails and the argument is returned as passed.
+                ' The new list is cast back to T. This holds when T is List(Of String) or IList(Of
+                ' String); for other list types the cast fails and the error is raised.
                 Dim sanitizedList As New List(Of String)()
                 For Each str As String In strList
                     sanitizedList.Add(SanitizeInput(str))
@@ -384,7 +390,8 @@ Public Class InPageScriptMethodExecutor
 
 
         Catch
-            ' Silently catch any issues during sanitization
+            ' A Nothing argument comes back as Nothing; no other value is handed on unsanitised.
+            If arg IsNot Nothing Then Throw
         End Try
 
         ' Return the sanitized argument

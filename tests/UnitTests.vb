@@ -11,6 +11,8 @@ Public Class ScriptMethodTests
         Dim list As New List(Of String) From {"<u>"}
         Assert.Equal("&lt;u&gt;", InPageScriptMethodExecutor.Execute(Of List(Of String), String)(Function(l) l(0), list))
         Assert.Equal("<u>", list(0))
+        Assert.Equal("&lt;u&gt;", InPageScriptMethodExecutor.Execute(Of IList(Of String), String)(Function(l) l(0), list))
+        Assert.Equal("&lt;b&gt;|&lt;u&gt;", InPageScriptMethodExecutor.Execute(Of String)(Function(a) a(0) & "|" & a(1)(0), "<b>", list))
     End Sub
 
     <Fact>
@@ -22,6 +24,12 @@ Public Class ScriptMethodTests
         Assert.False(result.success)
         Assert.Equal("no answer from *********** for x", result.message)
         Assert.Equal("", result.code)
+        Dim typed As Object = InPageScriptMethodExecutor.Execute(Of String, String, String)(
+            Function(a, b)
+                Throw New InvalidOperationException("no answer from 10.20.30.40")
+            End Function, "x", "y")
+        Assert.False(typed.success)
+        Assert.Equal("no answer from ***********", typed.message)
     End Sub
 End Class
 
