@@ -94,10 +94,10 @@ Public Class CustomPage
                 Dim UP_Message As UpdatePanel = Master.FindControl("UP_Message")
                 Dim MessageDiv As System.Web.UI.HtmlControls.HtmlGenericControl = Master.FindControl("Div_Message")
                 If MessageDiv.Visible Then
-                    Dim strvariable As String = MessageDiv.InnerHtml
-                    strvariable = Utility.MaskStringBettweenStartAndStopWithStars(strvariable, "IP=", " ", False)
-                    strvariable = Utility.MaskStringBettweenStartAndStopWithStars(strvariable, "IP:", " ", False)
-                    MessageDiv.InnerHtml = strvariable
+                    Dim strMessage As String = MessageDiv.InnerHtml
+                    strMessage = Utility.MaskStringBettweenStartAndStopWithStars(strMessage, "IP=", " ", False)
+                    strMessage = Utility.MaskStringBettweenStartAndStopWithStars(strMessage, "IP:", " ", False)
+                    MessageDiv.InnerHtml = strMessage
                 End If
                 UP_Message.Update()
             End If
@@ -235,7 +235,7 @@ Public Class CustomPage
                         End If
 
                         If c("MPVersion") IsNot Nothing Then
-                            If c("MPVersion").ToString().ToLower <> Utility.CoreVersion.ToLower Then
+                            If c("MPVersion").ToLower <> Utility.CoreVersion.ToLower Then
                                 CommonEF.UpdateSessionEndTime(Request.Cookies("Login").Value)
                                 FormsAuthentication.SignOut()
                                 FormsAuthentication.RedirectToLoginPage()
@@ -255,7 +255,7 @@ Public Class CustomPage
                             Dim Sessionstr As String = ""
                             For x As Integer = 0 To Session.Count - 1
                                 If TypeOf Session(Session.Keys(x)) Is String OrElse TypeOf Session(Session.Keys(x)) Is Integer OrElse TypeOf Session(Session.Keys(x)) Is Boolean Then
-                                    Sessionstr = Sessionstr & Session.Keys(x).ToString & "Ω" & Session(Session.Keys(x).ToString) & "√"
+                                    Sessionstr = Sessionstr & Session.Keys(x) & "Ω" & Session(Session.Keys(x)) & "√"
                                 End If
                             Next
                             LoadBalancer.InsertTempData(TempDataType.Sessiondata, Session.SessionID, Utility.Encrypt(Sessionstr))
@@ -295,7 +295,7 @@ Public Class CustomPage
                     End If
                 End If
 
-                CommonEF.UpdateLastInteractionDateTimeAndActivity(Request.Cookies("Login").Value, HttpContext.Current.Request.Url.AbsoluteUri.ToString)
+                CommonEF.UpdateLastInteractionDateTimeAndActivity(Request.Cookies("Login").Value, HttpContext.Current.Request.Url.AbsoluteUri)
                 If CommonEF.IsSessionKilled(Request.Cookies("Login").Value) And Session("EmployeeToClient") Is Nothing And Session("REmployeeToClient") Is Nothing And Session("PreviousEmployee") Is Nothing Then
                     CommonEF.UpdateSessionEndTime(Request.Cookies("Login").Value)
                     FormsAuthentication.SignOut()
@@ -1219,7 +1219,7 @@ Public Class CustomPage
                 End If
             End If
             If IsSubReseller Then
-                '3- The only difference is that Remote servers and global config page will be executed from the provider.
+                'The only difference is that Remote servers and global config page will be executed from the provider.
                 If Request.RawUrl.ToLower.Contains("auditlog.aspx") Or Request.RawUrl.ToLower.Contains("rcc/system/creditlimits.aspx") Or Request.RawUrl.ToLower.Contains("pcc/system/remoteservers.aspx") Or
                     Request.RawUrl.ToLower.Contains("pcc/system/servers.aspx") Or Request.RawUrl.ToLower.Contains("pcc/system/threadsmanager.aspx") Or Request.RawUrl.ToLower.Contains("pcc/exchange/exchdatabases.aspx") Or
                     Request.RawUrl.ToLower.Contains("pcc/exchange/exchdatabases.aspx") Or Request.RawUrl.ToLower.Contains("pcc/exchange/publicfoldermailbox.aspx") Or
