@@ -431,7 +431,6 @@ Public Class CustomPage
                         If sdr("OwnerId") <> "0" Then
                             BelongsToReseller = True
                         End If
-                        sdr.Close()
                     Catch ex As Exception
 
                     Finally
@@ -451,7 +450,6 @@ Public Class CustomPage
                         If sdr("OwnerId") <> "0" Then
                             BelongsToReseller = True
                         End If
-                        sdr.Close()
                     Catch ex As Exception
 
                     Finally
