@@ -277,12 +277,8 @@ Public Class InPageScriptMethodExecutor
         End Try
     End Function
 
-    ''' <summary>
-    ''' Fifteen-argument form of the same pattern. arg15 has no ByVal keyword but is passed ByVal,
-    ''' the language default. A further arity follows the same shape: one SanitizeArg call per
-    ''' argument, each typed to its own parameter so SanitizeArg sees the declared type.
-    ''' </summary>
-    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13, ByVal arg14 As T14, arg15 As T15) As Object
+    ' Execute method with fifteen parameters (T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15) and return type TOut
+    Public Shared Function Execute(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut)(ByVal method As Func(Of T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15, TOut), ByVal arg1 As T1, ByVal arg2 As T2, ByVal arg3 As T3, ByVal arg4 As T4, ByVal arg5 As T5, ByVal arg6 As T6, ByVal arg7 As T7, ByVal arg8 As T8, ByVal arg9 As T9, ByVal arg10 As T10, ByVal arg11 As T11, ByVal arg12 As T12, ByVal arg13 As T13, ByVal arg14 As T14, ByVal arg15 As T15) As Object
         Try
             Dim sanitizedArg1 As T1 = SanitizeArg(arg1)
             Dim sanitizedArg2 As T2 = SanitizeArg(arg2)
