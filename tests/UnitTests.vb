@@ -24,12 +24,12 @@ Public Class ScriptMethodTests
         Assert.False(result.success)
         Assert.Equal("no answer from *********** for x", result.message)
         Assert.Equal("", result.code)
-        Dim typed As Object = InPageScriptMethodExecutor.Execute(Of String, String, String)(
+        Dim twoArguments As Object = InPageScriptMethodExecutor.Execute(Of String, String, String)(
             Function(a, b)
                 Throw New InvalidOperationException("no answer from 10.20.30.40")
             End Function, "x", "y")
-        Assert.False(typed.success)
-        Assert.Equal("no answer from ***********", typed.message)
+        Assert.False(twoArguments.success)
+        Assert.Equal("no answer from ***********", twoArguments.message)
     End Sub
 End Class
 
